@@ -983,18 +983,18 @@ Public Class ServiceInventory
         str_name = ""
         str_lastname = ""
 
-        If Not IsDBNull(dtVendor(0).Item("VendorName")) Then
-            str_vendername = dtVendor(0).Item("VendorName")
+        If Not IsDBNull(dtVendor.Rows(0).Item("VendorName")) Then
+            str_vendername = dtVendor.Rows(0).Item("VendorName")
         Else
             str_vendername = ""
         End If
-        If Not IsDBNull(dtVendor(0).Item("vendorAddress1")) Then
-            str_name = dtVendor(0).Item("vendorAddress1")
+        If Not IsDBNull(dtVendor.Rows(0).Item("vendorAddress1")) Then
+            str_name = dtVendor.Rows(0).Item("vendorAddress1")
         Else
             str_name = ""
         End If
-        If Not IsDBNull(dtVendor(0).Item("vendorAddress2")) Then
-            str_lastname = dtVendor(0).Item("vendorAddress2")
+        If Not IsDBNull(dtVendor.Rows(0).Item("vendorAddress2")) Then
+            str_lastname = dtVendor.Rows(0).Item("vendorAddress2")
         Else
             str_lastname = ""
         End If

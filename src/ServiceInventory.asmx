@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="ServiceInventory.asmx.vb" Class="ServiceInventory" %>

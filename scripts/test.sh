@@ -7,4 +7,6 @@ start_database
 load_schema fresh
 build tests/ServiceInventory.Tests/ServiceInventory.Tests.vbproj
 serve
-SERVICE_URL="http://127.0.0.1:$PORT" dotnet test "$ROOT/tests/ServiceInventory.Tests" --no-build -nologo
+SERVICE_URL="http://127.0.0.1:$PORT" dotnet test "$ROOT/tests/ServiceInventory.Tests" --no-build -nologo | tee "$RUN/test.log" || status=$?
+sed -n 's/.*Failed: *\([0-9]*\), Passed: *\([0-9]*\),.*/\2 passed, \1 failed/p' "$RUN/test.log"
+exit "${status:-0}"

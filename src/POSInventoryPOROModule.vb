@@ -90,16 +90,15 @@ Namespace POSInventoryPOROModule
         Private objDB As CDBUtil
         Private objCnn As MySqlConnection
         Private staffId As Integer
-        Private inventoryId As Integer
-        Private langId As Integer
 
+        ''' <summary>
+        ''' inventoryId and langId are not read: each document names its own inventories.
+        ''' </summary>
         Public Sub New(ByVal objDB As CDBUtil, ByVal objCnn As MySqlConnection, ByVal staffId As Integer, _
                        ByVal inventoryId As Integer, ByVal langId As Integer)
             Me.objDB = objDB
             Me.objCnn = objCnn
             Me.staffId = staffId
-            Me.inventoryId = inventoryId
-            Me.langId = langId
         End Sub
 
         ''' <summary>
@@ -274,7 +273,7 @@ Namespace POSInventoryPOROModule
         ''' </summary>
         Public Function NewPODirectRODocument(ByVal docType As Integer, ByVal shopId As Integer, ByRef payload As Document_Data, _
                                               ByRef msg As String) As Boolean
-            payload = New Document_Data With {.DocumentType = docType, .DocumentShopID = shopId, .DocumentInventoryID = shopId}
+            payload = New Document_Data With {.DocumentType = docType, .DocumentShopID = shopId}
             Return True
         End Function
 

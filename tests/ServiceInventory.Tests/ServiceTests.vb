@@ -57,7 +57,7 @@ Public Class ServiceTests
                 Case 161
                     Assert.EndsWith(".reg", head)
                     Assert.StartsWith("""4321"",""  ST02"",0000001,", File.ReadAllText(head))
-                    Assert.Contains(dueDate.ToString("yyyyMMdd") & "/deliver early", File.ReadAllText(head))
+                    Assert.Contains(dueDate.ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture) & "/deliver early", File.ReadAllText(head))
                     Assert.Equal("""4321"",""  ST02"",0000001,""       SUP-M2001"",,,"" CS"",,5,,,,,," & vbNewLine,
                                  File.ReadAllText(Path.Combine(folder, log("file_details"))))
                 Case 59

@@ -167,14 +167,15 @@ Namespace POSInventoryPOROModule
                                          New MySqlParameter("@TermOfPayment", termOfPayment), New MySqlParameter("@CreditDay", creditDay), _
                                          New MySqlParameter("@DueDate", dueDate), New MySqlParameter("@VendorID", vendorId), _
                                          New MySqlParameter("@VendorGroupID", vendorGroupId), New MySqlParameter("@VendorShopID", vendorGroupShopId), _
-                                         New MySqlParameter("@Remark", note), New MySqlParameter("@InvoiceRef", invoiceRef))
+                                         New MySqlParameter("@Remark", note), New MySqlParameter("@InvoiceRef", invoiceRef)) _
+                   AndAlso Reload(docData, resultText)
         End Function
 
         Public Function SaveROFromPODocumentDataIntoDB(ByRef docData As Document_Data, ByVal documentDate As Date, ByVal note As String, _
                                                        ByVal invoiceRef As String, ByRef resultText As String) As Boolean
             Return UpdateWorkingDocument(docData, "DocumentDate = @DocumentDate, Remark = @Remark, InvoiceRef = @InvoiceRef", resultText, _
                                          New MySqlParameter("@DocumentDate", documentDate.Date), New MySqlParameter("@Remark", note), _
-                                         New MySqlParameter("@InvoiceRef", invoiceRef))
+                                         New MySqlParameter("@InvoiceRef", invoiceRef)) AndAlso Reload(docData, resultText)
         End Function
 
         ''' <summary>
@@ -358,19 +359,19 @@ Namespace POSInventoryPOROModule
                 Return False
             End If
             ImportDocument.ApproveDocument(objDB, objCnn, Nothing, docData.DocumentID, docData.DocumentShopID, Utilitys.FormatDateTime(Now), staffId)
-            Return LoadDocumentDetail(docData.DocumentID, docData.DocumentShopID, False, 0, 0, docData, resultText)
+            Return Reload(docData, resultText)
         End Function
 
-        Private Function UpdateWorkingDocument(ByRef docData As Document_Data, ByVal setList As String, ByRef resultText As String, _
+        Private Function UpdateWorkingDocument(ByVal docData As Document_Data, ByVal setList As String, ByRef resultText As String, _
                                                ByVal ParamArray values() As MySqlParameter) As Boolean
             Return UpdateDocument(docData, setList, "DocumentStatus = " & DocumentStatusWorking, "เอกสารนี้ไม่อยู่ในสถานะรออนุมัติ", resultText, values)
         End Function
 
         ''' <summary>
-        ''' Sets setList on the document when it is in the status that statusCondition asks for, then
-        ''' reloads docData; otherwise resultText is failText.
+        ''' Sets setList on the document when it is in the status that statusCondition asks for;
+        ''' otherwise resultText is failText.
         ''' </summary>
-        Private Function UpdateDocument(ByRef docData As Document_Data, ByVal setList As String, ByVal statusCondition As String, _
+        Private Function UpdateDocument(ByVal docData As Document_Data, ByVal setList As String, ByVal statusCondition As String, _
                                         ByVal failText As String, ByRef resultText As String, ByVal ParamArray values() As MySqlParameter) As Boolean
             Dim parameters As New List(Of MySqlParameter)(DocumentKey(docData.DocumentID, docData.DocumentShopID))
             parameters.AddRange(values)
@@ -379,6 +380,13 @@ Namespace POSInventoryPOROModule
                 resultText = failText
                 Return False
             End If
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' Reads docData anew from the database after a change to its row.
+        ''' </summary>
+        Private Function Reload(ByRef docData As Document_Data, ByRef resultText As String) As Boolean
             Return LoadDocumentDetail(docData.DocumentID, docData.DocumentShopID, False, 0, 0, docData, resultText)
         End Function
 

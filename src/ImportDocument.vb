@@ -322,9 +322,8 @@ Public Class ImportDocument
         tblMax = objDB.List(strsql, objCnn, objTrans)
         ' A stored counter is reused only if its next value falls in the range of the side that is
         ' adding. Otherwise the counter row is deleted and rebuilt from the Document or
-        ' DocumentBatch table. For example, a branch counter at 499999 gives 500000, which is
-        ' outside 1..500000 only if above it, so it is kept. A counter at 500010 gives 500011 and
-        ' is rebuilt.
+        ' DocumentBatch table. For example, a branch counter at 499999 gives 500000, head office's
+        ' first ID, so it is rebuilt. A counter at 500010 gives 500011 and is rebuilt too.
         If tblMax.Rows.Count <> 0 Then
             newMaxDocID = tblMax.Rows(0).Item("MaxDocID") + 1
             If docShopID <> 1 Then
@@ -337,7 +336,7 @@ Public Class ImportDocument
                         AddNew = True
                     End If
                 Else 'add at Branch 
-                    If newMaxDocID > 0 And newMaxDocID <= headStartDocumentID Then
+                    If newMaxDocID > 0 And newMaxDocID < headStartDocumentID Then
                         AddNew = False
                     Else
                         AddNew = True
@@ -511,8 +510,8 @@ Public Class ImportDocument
                             End If
 
                             ' Any parse or index error, including quantity 0 in the division
-                            ' below, leaves the loop through the Catch. Lines read before it are
-                            ' still imported.
+                            ' below, leaves the loop through the Catch, which closes the file and
+                            ' passes the error on before anything is imported.
                             qty_of_material = Convert.ToDecimal(Split(currentRow, "|")(6))
                             netPrice = Convert.ToDecimal(Split(currentRow, "|")(7))
                             vat_type_of_material = Convert.ToInt32(Convert.ToDecimal(CInt(Split(currentRow, "|")(8))))
@@ -555,7 +554,8 @@ Public Class ImportDocument
                     read_row = read_row + 1
                 End While
             Catch fx As Exception
-
+                objRead.Close()
+                Throw
             End Try
             'Close file 
             objRead.Close()
@@ -705,7 +705,7 @@ Public Class ImportDocument
                                 Dim material_vattype As Integer
                                 Dim material_unit_large_id As Decimal
 
-                                Dim err As String
+                                Dim err As String = ""
 
                                 ' The document header is created and saved first; lines are added
                                 ' only after the save returns True.
@@ -736,16 +736,16 @@ Public Class ImportDocument
                                             End If
                                         Next
 
-                                        ' Approval runs after every line has been added.
-                                        POModule.ApprovePODocumentData(NewPOPayload, msgError)
+                                        ' Approval runs only when every line has been added, and the
+                                        ' log records the approved DocumentID. Otherwise its status
+                                        ' stays NULL.
+                                        If err = "" AndAlso POModule.ApprovePODocumentData(NewPOPayload, msgError) Then
+                                            query = "UPDATE log_receivedocument SET doc_status=" & status_document_import_success & ",documentid=" & NewPOPayload.DocumentID & ",documentshopid=" & shopId & " WHERE batch_no='" & escapedBatchNumber & "' and invoice_no='" & invoiceNo & "';"
+                                            objDB.sqlExecute(query, objCnn)
+                                        End If
 
                                     End If
                                 End If
-
-                                ' The log records the DocumentID held in NewPOPayload after the
-                                ' calls above.
-                                query = "UPDATE log_receivedocument SET doc_status=" & status_document_import_success & ",documentid=" & NewPOPayload.DocumentID & ",documentshopid=" & shopId & " WHERE batch_no='" & escapedBatchNumber & "' and invoice_no='" & invoiceNo & "';"
-                                objDB.sqlExecute(query, objCnn)
 
                             End If
                         End If

@@ -54,6 +54,29 @@ Public Class ImportDocumentTests
     End Sub
 
     <Fact>
+    Public Sub AutoCreateReceiveOrderFromTextFile_ImportsNothingThatFails()
+        NewMaterial(2801, "M2801")
+        Dim header As String = "no|po|po date|invoice|invoice date|material|qty|net|vat type|vendor|vendor name"
+        Dim file As String = Path.GetTempFileName()
+        Using cnn As MySqlConnection = Db.EstablishConnection()
+            ' A line that does not read stops the whole file.
+            IO.File.WriteAllLines(file, {header, "1|PO-E|2026-12-01|INV-28A|2026-12-02|M2801|4|100|2|V28|Vendor 28",
+                                         "2|PO-E|2026-12-01|INV-28B|2026-12-02|M2801|0|100|2|V28|Vendor 28"})
+            Assert.ThrowsAny(Of Exception)(Sub() ImportDocument.AutoCreateReceiveOrderFromTextFile(Db, cnn, "batch-28-1", "import_receive", file, "invoices.txt", 28, 1, False))
+            ' A document that cannot be saved, as when the counter gives an ID in use, is not imported.
+            CreateApproved(28, Today, 0)
+            ImportDocument.UpdateNextMaxDocumentIDInMaxDocumentID(Db, cnn, Nothing, CreateApproved(28, Today, 0) - 1, 28, 0)
+            IO.File.WriteAllLines(file, {header, "1|PO-E|2026-12-01|INV-28C|2026-12-02|M2801|4|100|2|V28|Vendor 28"})
+            ImportDocument.AutoCreateReceiveOrderFromTextFile(Db, cnn, "batch-28-2", "import_receive", file, "invoices.txt", 28, 1, False)
+        End Using
+        IO.File.Delete(file)
+
+        Assert.Equal(0, Sql("SELECT * FROM log_receivedocument WHERE batch_no = 'batch-28-1'").Rows.Count)
+        Assert.True(IsDBNull(Sql("SELECT doc_status FROM log_receivedocument WHERE batch_no = 'batch-28-2'").Rows(0)(0)))
+        Assert.Equal(0, Sql("SELECT * FROM Document WHERE InvoiceRef LIKE 'INV-28%'").Rows.Count)
+    End Sub
+
+    <Fact>
     Public Sub AddDocDetailForRODocument_TakesTheSmallUnitAndTheDiscount()
         NewMaterial(2201, "M2201")
         Using cnn As MySqlConnection = Db.EstablishConnection()

@@ -40,7 +40,11 @@ Public Class ServiceInventory
 
         sqlTxt = "SELECT * FROM staffpermission AS sp " &
                  "INNER JOIN staffs AS s ON sp.staffroleid=s.staffroleid  WHERE sp.permissionitemid=" & permissionId & " AND staffcode='" & MySqlHelper.EscapeString(userName.Replace("'", "")) & "' AND staffpassword='" & passwordHash & "'"
-        dt = objDB.List(sqlTxt, objCnn)
+        Try
+            dt = objDB.List(sqlTxt, objCnn)
+        Finally
+            objCnn.Close()
+        End Try
         If dt.Rows.Count > 0 Then
             ret.Status = True
             ret.ResultText = ""
@@ -49,7 +53,6 @@ Public Class ServiceInventory
             ret.ResultText = "ตรวจสอบสิทธิที่ใช้งานการอนุมัติเอกสารใหม่อีกครั้ง."
         End If
 
-        objCnn.Close()
         Return objJSON.Serialize(ret)
     End Function
 
@@ -170,9 +173,9 @@ Public Class ServiceInventory
                                             SHIPMENTREFERENCE = docData.DueDate.ToString("yyyyMMdd", InvC) & "/" & Strings.Left(VEND_REPRESENTATIVE, 15)
                                             TRANSPORTATIONCHARGES = docData.InsertDate.ToString("yyyyMMdd", InvC)
                                             sb.Append("""" & str_CtrlA & """,""" & txt_strZPO & """," & DELIVERYLOCATIONSHORTNAME.ToString() & "," & DELVDESC.ToString() & ",," & REFERENCE.ToString() & ",,," & """" & SHIPMENTREFERENCE & """" & ",,,,," & TRANSPORTATIONCHARGES.ToString() & ",""" & VendorID & """,,,,,")
-                                            Dim sw As New System.IO.StreamWriter(FileLargePath & "\" & FileLagreName)
-                                            sw.Write(sb.ToString)
-                                            sw.Close()
+                                            Using sw As New System.IO.StreamWriter(FileLargePath & "\" & FileLagreName)
+                                                sw.Write(sb.ToString)
+                                            End Using
 
                                             sb = New System.Text.StringBuilder
                                             For i As Integer = 0 To docData.DocDetailList.Count - 1
@@ -181,9 +184,9 @@ Public Class ServiceInventory
                                                 Dim num_qty As String = Format(docData.DocDetailList(i).Amount, "###0")
                                                 sb.Append("""" & str_CtrlA & """,""" & txt_strZPO & """," & DELIVERYLOCATIONSHORTNAME.ToString() & ",""" & txt_SKU & """,,,""" & txt_Unitqty & """,," & num_qty & ",,,,,," & vbNewLine)
                                             Next
-                                            Dim sw2 As New System.IO.StreamWriter(FileLargePath & "\" & txtFilename)
-                                            sw2.Write(sb.ToString)
-                                            sw2.Close()
+                                            Using sw2 As New System.IO.StreamWriter(FileLargePath & "\" & txtFilename)
+                                                sw2.Write(sb.ToString)
+                                            End Using
                                             sqlNewDocLog = ("INSERT INTO purchasedocument_log(supplier_id,document_number,documentid,shopid,file_location,file_folder,file_head,file_details,file_maxid,log_status,log_date,log_updatedate)VALUES(" & docData.VendorID.ToString & ",'" & MySqlHelper.EscapeString(docData.DocumentNumber.ToString) & "'," & docData.DocumentID & "," & docData.DocumentShopID & ",'" & MySqlHelper.EscapeString(FileLargePath.ToString) & "','" & MySqlHelper.EscapeString(str_FolderNamefolder) & "','" & MySqlHelper.EscapeString(FileLagreName.ToString) & "','" & MySqlHelper.EscapeString(txtFilename.ToString) & "'," & int_Maxid & ",0," & Utilitys.FormatDate(Now) & "," & Utilitys.FormatDateTime(Now) & ");")
                                             objDB.sqlExecute(sqlNewDocLog, objCnn)
                                         Case 59, 100276
@@ -212,10 +215,10 @@ Public Class ServiceInventory
                                             Dim str_textFormat As String = ""
                                             str_textFormat = genTextFormatForSysaria(docData, dtShop.Rows(0).Item("productlevelcode"), dtShop.Rows(0).Item("productlevelname"), dtVendor)
 
-                                            Dim fs As New System.IO.FileStream(FileLargePath & "\" & FileLagreName, System.IO.FileMode.CreateNew, System.IO.FileAccess.Write, System.IO.FileShare.None)
-                                            Dim sw As New System.IO.StreamWriter(fs, System.Text.Encoding.GetEncoding(874))
-                                            sw.Write(str_textFormat)
-                                            sw.Close()
+                                            Using fs As New System.IO.FileStream(FileLargePath & "\" & FileLagreName, System.IO.FileMode.CreateNew, System.IO.FileAccess.Write, System.IO.FileShare.None),
+                                                  sw As New System.IO.StreamWriter(fs, System.Text.Encoding.GetEncoding(874))
+                                                sw.Write(str_textFormat)
+                                            End Using
                                             sqlNewDocLog = ("INSERT INTO purchasedocument_log(supplier_id,document_number,documentid,shopid,file_location,file_folder,file_head,file_details,file_maxid,log_status,log_date,log_updatedate)VALUES(" & docData.VendorID.ToString & ",'" & MySqlHelper.EscapeString(docData.DocumentNumber.ToString) & "'," & docData.DocumentID & "," & docData.DocumentShopID & ",'" & MySqlHelper.EscapeString(FileLargePath.ToString) & "','" & MySqlHelper.EscapeString(str_FolderNamefolder) & "','" & MySqlHelper.EscapeString(FileLagreName.ToString) & "','" & MySqlHelper.EscapeString(txtFilename.ToString) & "'," & int_Maxid & ",0," & Utilitys.FormatDate(Now) & "," & Utilitys.FormatDateTime(Now) & ");")
                                             objDB.sqlExecute(sqlNewDocLog, objCnn)
                                         Case Else
@@ -237,9 +240,9 @@ Public Class ServiceInventory
                                             Dim str_textFormatOther As String = ""
                                             str_textFormatOther = genTextFormatForSysariaOther(docData, dtShop.Rows(0).Item("productlevelcode"), dtShop.Rows(0).Item("productlevelname"))
 
-                                            Dim sw As New System.IO.StreamWriter(FileLargePath & "\" & FileLagreName)
-                                            sw.Write(str_textFormatOther)
-                                            sw.Close()
+                                            Using sw As New System.IO.StreamWriter(FileLargePath & "\" & FileLagreName)
+                                                sw.Write(str_textFormatOther)
+                                            End Using
                                             sqlNewDocLog = ("INSERT INTO purchasedocument_log(supplier_id,document_number,documentid,shopid,file_location,file_folder,file_head,file_details,file_maxid,log_status,log_date,log_updatedate)VALUES(" & docData.VendorID.ToString & ",'" & MySqlHelper.EscapeString(docData.DocumentNumber.ToString) & "'," & docData.DocumentID & "," & docData.DocumentShopID & ",'" & MySqlHelper.EscapeString(FileLargePath.ToString) & "','" & MySqlHelper.EscapeString(str_FolderNamefolder) & "','" & MySqlHelper.EscapeString(FileLagreName.ToString) & "','" & MySqlHelper.EscapeString(txtFilename.ToString) & "'," & int_Maxid & ",0," & Utilitys.FormatDate(Now) & "," & Utilitys.FormatDateTime(Now) & ");")
                                             objDB.sqlExecute(sqlNewDocLog, objCnn)
                                     End Select
@@ -259,6 +262,9 @@ Public Class ServiceInventory
                         ret.Status = False
                         ret.ResultText = "!ระบบสามารถอนุมัติเอกสารที่ไม่มีรายการสินค้าในการสั่งซื้อได้ ตรวจสอบข้อมูลใหม่อีกครั้ง."
                     End If
+                Else
+                    ret.Status = False
+                    ret.ResultText = sStatus.ToString
                 End If
             Else
                 ret.Status = False
@@ -323,6 +329,9 @@ Public Class ServiceInventory
                             ret.Status = False
                             ret.ResultText = "!ระบบสามารถอนุมัติเอกสารที่ไม่มีรายการสินค้าในการสั่งซื้อได้ ตรวจสอบข้อมูลใหม่อีกครั้ง."
                         End If
+                    Else
+                        ret.Status = False
+                        ret.ResultText = sStatus.ToString
                     End If
                 Else
                     ret.Status = False
@@ -369,6 +378,9 @@ Public Class ServiceInventory
                         ret.Status = False
                         ret.ResultText = "!ระบบสามารถอนุมัติเอกสารที่ไม่มีรายการสินค้าในการสั่งซื้อได้ ตรวจสอบข้อมูลใหม่อีกครั้ง."
                     End If
+                Else
+                    ret.Status = False
+                    ret.ResultText = sStatus.ToString
                 End If
             Else
                 ret.Status = False
@@ -440,6 +452,9 @@ Public Class ServiceInventory
                         ret.Status = False
                         ret.ResultText = "!ระบบไม่สามารถอนุมัติเอกสารได้"
                     End If
+                Else
+                    ret.Status = False
+                    ret.ResultText = sStatus.ToString
                 End If
             Else
                 ret.Status = False
@@ -495,7 +510,7 @@ Public Class ServiceInventory
                                 ret.ResultText = "อนุมัติเอกสารเรียบร้อยแล้ว"
                             End If
                         Else
-                            If (docData.DocumentType = 102) Then
+                            If (docData.DocumentType = 102 Or AllowTranferWhenNoMaterialInStock = 2) Then
                                 If (Not ApproveTransferDocument(docData, ApproveStaffID, sStatus)) Then
                                     ret.Status = False
                                     ret.ResultText = sStatus.ToString.Replace("'", "")
@@ -513,6 +528,9 @@ Public Class ServiceInventory
                         ret.Status = False
                         ret.ResultText = "!ระบบสามารถอนุมัติเอกสารที่ไม่มีรายการสินค้าโอนย้ายได้ ตรวจสอบข้อมูลใหม่อีกครั้ง."
                     End If
+                Else
+                    ret.Status = False
+                    ret.ResultText = sStatus.ToString
                 End If
             Else
                 ret.Status = False
@@ -567,7 +585,7 @@ Public Class ServiceInventory
                                 ret.ResultText = "อนุมัติเอกสารเรียบร้อยแล้ว"
                             End If
                         Else
-                            If (docData.DocumentType = 102) Then
+                            If (docData.DocumentType = 102 Or AllowTranferWhenNoMaterialInStock = 2) Then
                                 If (Not ApproveTransferDocument(docData, ApproveStaffID, sStatus)) Then
                                     ret.Status = False
                                     ret.ResultText = sStatus.ToString.Replace("'", "")
@@ -587,6 +605,9 @@ Public Class ServiceInventory
 
                         ret.ResultText = "!ระบบไม่สามารถอนุมัติเอกสารที่ไม่มีรายการสินค้าในเอกสารโอนย้ายได้ ตรวจสอบข้อมูลใหม่อีกครั้ง."
                     End If
+                Else
+                    ret.Status = False
+                    ret.ResultText = sStatus.ToString
                 End If
             Else
                 ret.Status = False
@@ -625,6 +646,9 @@ Public Class ServiceInventory
                         ret.Status = False
                         ret.ResultText = sStatus.ToString
                     End If
+                Else
+                    ret.Status = False
+                    ret.ResultText = sStatus.ToString
                 End If
             Else
                 ret.Status = False
@@ -797,7 +821,7 @@ Public Class ServiceInventory
         sb.Append(vbTab & "<total_vat>" & Format(docData.DocSummary.TotalVAT, "###0.00") & "</total_vat>" & vbNewLine)
         sb.Append(vbTab & "<grandtotal>" & Format(docData.DocSummary.GrandTotal, "###0.00") & "</grandtotal>" & vbNewLine)
 
-        sb.Append(vbTab & "<remark>" & docData.DocumentNote & "</remark>" & vbNewLine)
+        sb.Append(vbTab & "<remark>" & System.Security.SecurityElement.Escape(docData.DocumentNote) & "</remark>" & vbNewLine)
         sb.Append(vbTab & "<approve_by>" & approvebystaff & "</approve_by>" & vbNewLine)
         sb.Append(vbTab & "<approve_date>" & approvebydate & "</approve_date>" & vbNewLine)
         sb.Append("</po_header>" & vbNewLine)
@@ -808,7 +832,7 @@ Public Class ServiceInventory
 
             sb.Append(vbTab & "<po_item item_number=""" & i + 1 & """>" & vbNewLine)
             sb.Append(vbTab & vbTab & "<product_code>" & docData.DocDetailList(i).SupplierMaterialCode & "</product_code>" & vbNewLine)
-            sb.Append(vbTab & vbTab & "<product_name>" & docData.DocDetailList(i).MaterialName & "</product_name>" & vbNewLine)
+            sb.Append(vbTab & vbTab & "<product_name>" & System.Security.SecurityElement.Escape(docData.DocDetailList(i).MaterialName) & "</product_name>" & vbNewLine)
             sb.Append(vbTab & vbTab & "<product_qty>" & Format(docData.DocDetailList(i).Amount, "###0.00") & "</product_qty>" & vbNewLine)
             sb.Append(vbTab & vbTab & "<product_priceperunit>" & docData.DocDetailList(i).PricePerUnit & "</product_priceperunit>" & vbNewLine)
             sb.Append(vbTab & vbTab & "<product_unit>" & docData.DocDetailList(i).UnitName & "</product_unit>" & vbNewLine)
@@ -898,7 +922,7 @@ Public Class ServiceInventory
         sb.Append(vbTab & "<total_vat>" & Format(docData.DocSummary.TotalVAT, "###0.00") & "</total_vat>" & vbNewLine)
         sb.Append(vbTab & "<grandtotal>" & Format(docData.DocSummary.GrandTotal, "###0.00") & "</grandtotal>" & vbNewLine)
 
-        sb.Append(vbTab & "<remark>" & docData.DocumentNote & "</remark>" & vbNewLine)
+        sb.Append(vbTab & "<remark>" & System.Security.SecurityElement.Escape(docData.DocumentNote) & "</remark>" & vbNewLine)
         sb.Append(vbTab & "<approve_by>" & approvebystaff & "</approve_by>" & vbNewLine)
         sb.Append(vbTab & "<approve_date>" & approvebydate & "</approve_date>" & vbNewLine)
         sb.Append("</po_header>" & vbNewLine)
@@ -909,7 +933,7 @@ Public Class ServiceInventory
 
             sb.Append(vbTab & "<po_item item_number=""" & i + 1 & """>" & vbNewLine)
             sb.Append(vbTab & vbTab & "<product_code>" & docData.DocDetailList(i).SupplierMaterialCode & "</product_code>" & vbNewLine)
-            sb.Append(vbTab & vbTab & "<product_name>" & docData.DocDetailList(i).MaterialName & "</product_name>" & vbNewLine)
+            sb.Append(vbTab & vbTab & "<product_name>" & System.Security.SecurityElement.Escape(docData.DocDetailList(i).MaterialName) & "</product_name>" & vbNewLine)
             sb.Append(vbTab & vbTab & "<product_qty>" & Format(docData.DocDetailList(i).Amount, "###0.00") & "</product_qty>" & vbNewLine)
             sb.Append(vbTab & vbTab & "<product_priceperunit>" & docData.DocDetailList(i).PricePerUnit & "</product_priceperunit>" & vbNewLine)
             sb.Append(vbTab & vbTab & "<product_unit>" & docData.DocDetailList(i).UnitName & "</product_unit>" & vbNewLine)

@@ -121,8 +121,10 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub TransferApprovals_RefuseShortStock_LetType102Through_AndTakeStock()
+    Public Sub TransferApprovals_RefuseShortStock_UnlessTheSettingOrType102Allows()
         NewMaterial(5001, "M5001")
+        Sql("DELETE FROM property")
+        Sql("INSERT INTO property VALUES (1)")
         Dim transferId As Integer = NewDocument(5, PORO.DocumentTypeTransfer, 1, 0, 6, 5, Today, 5001, 5)
         Dim refused = CallAsStaff("ApproveTransferDocumentByStaff", transferId, 5)
         Assert.False(refused.Status)
@@ -139,6 +141,11 @@ Public Class ServiceTests
         Dim approved = CallAsStaff("ApproveTransferOutDocumentByStaff", transferId, 5)
         Assert.True(approved.Status, approved.ResultText)
         Assert.Equal(10D, Stock(5001, 5))
+
+        Sql("UPDATE property SET AllowTranferWhenNoMaterialInStock = 2")
+        Dim allowed = CallAsStaff("ApproveTransferDocumentByStaff", NewDocument(5, PORO.DocumentTypeTransfer, 1, 0, 6, 5, Today, 5001, 50), 5)
+        Assert.True(allowed.Status, allowed.ResultText)
+        Assert.Equal(-40D, Stock(5001, 5))
     End Sub
 
     <Fact>

@@ -196,7 +196,6 @@ Public Class ImportDocument
                                                 ByVal docShopID As Integer, ByVal docType As Integer, _
                                                 ByVal docDate As Date, ByVal yearType As Integer, _
                                                 ByVal langID As Integer) As Integer
-        Dim USCulture As CultureInfo = CultureInfo.InvariantCulture
         Dim docYear As Integer
         Dim docMonth As Integer
         Dim newDocNumber As Integer = GetAndUpdateDocumentNumber(objDB, objCnn, objTrans, docShopID, docType, docDate, 0, docYear, docMonth)
@@ -452,14 +451,11 @@ Public Class ImportDocument
                                                    ByVal tableName As String, ByVal currentPath As String, ByVal currentFileName As String, _
                                                    ByVal shopId As Integer, ByVal staffId As Integer, ByVal validate_vendor As Boolean) As Integer
 
-        Dim strSQL As String = ""
         Dim query As String = ""
-        Dim USCulture As CultureInfo = CultureInfo.InvariantCulture
         Dim objRead As StreamReader
         Dim objMatTmp As MaterialTemplate
         Dim matList As New List(Of MaterialTemplate)
 
-        Dim tbl As New Data.DataTable
         Dim newMaxDocID As Integer
         Dim vat_type_of_material As Integer
         Dim vat As Decimal
@@ -514,7 +510,7 @@ Public Class ImportDocument
                             ' passes the error on before anything is imported.
                             qty_of_material = Convert.ToDecimal(Split(currentRow, "|")(6))
                             netPrice = Convert.ToDecimal(Split(currentRow, "|")(7))
-                            vat_type_of_material = Convert.ToInt32(Convert.ToDecimal(CInt(Split(currentRow, "|")(8))))
+                            vat_type_of_material = CInt(Split(currentRow, "|")(8))
 
                             objMatTmp.material_qty = qty_of_material
                             objMatTmp.material_netprice = netPrice
@@ -560,11 +556,9 @@ Public Class ImportDocument
             'Close file 
             objRead.Close()
 
-            Dim vsearch_query As New System.Text.StringBuilder
             Dim vinto_query As New System.Text.StringBuilder
             Dim tblSearch As New DataTable
             Dim tblExecute As New DataTable
-            Dim tblLookup As New DataTable
             If matList.Count > 0 Then
 
                 ' Every row in tableName carries batch_no, and every later query filters on it, so
@@ -610,8 +604,6 @@ Public Class ImportDocument
                 tblSearch = objDB.List(query, objCnn)
 
                 Dim tmpinvdate As Date = Nothing
-                Dim tmpday As String = ""
-                Dim tmpmonth As Integer = 1
                 Dim totalResult As New DataTable
                 Dim total_record_material As Integer = 0
                 Dim vendorid As Integer = 0
@@ -703,7 +695,7 @@ Public Class ImportDocument
                                 Dim material_qty As Decimal
                                 Dim material_priceperunit As Decimal
                                 Dim material_vattype As Integer
-                                Dim material_unit_large_id As Decimal
+                                Dim material_unit_large_id As Integer
 
                                 Dim err As String = ""
 
@@ -731,7 +723,7 @@ Public Class ImportDocument
                                                 material_unit_large_id = tblExecute.Rows(idm).Item("baseUnit")
                                             End If
 
-                                            If Not POModule.AddDocDetailForRODocument(NewPOPayload, material_id, material_qty, Convert.ToInt32(material_unit_large_id), material_priceperunit, 0, 0, material_vattype, msgError) Then
+                                            If Not POModule.AddDocDetailForRODocument(NewPOPayload, material_id, material_qty, material_unit_large_id, material_priceperunit, 0, 0, material_vattype, msgError) Then
                                                 err = "Flase"
                                             End If
                                         Next

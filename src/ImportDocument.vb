@@ -463,7 +463,7 @@ Public Class ImportDocument
         Dim totalAll As Decimal
         Dim read_row As Integer = 0
         Dim qty_of_material As Decimal
-        Dim NewPOPayload As New Document_Data
+        Dim newDocData As New Document_Data
         Dim POModule As New POSInventoryPOROModule.POSInventoryPOROModule(objDB, objCnn, staffId, shopId, 2)
         Dim status_document_import_success As Integer = 2
         Dim status_document_duplicate As Integer = 33
@@ -701,8 +701,8 @@ Public Class ImportDocument
 
                                 ' The document header is created and saved first; lines are added
                                 ' only after the save returns True.
-                                If POModule.NewPODirectRODocument(39, shopId, NewPOPayload, msgError) Then
-                                    If POModule.SaveDirectRODocumentDataIntoDB(NewPOPayload, shopId, tmpinvdate, vendorid, vendorgroupid, vendorshopid, "PO No. : " & tblSearch.Rows(kk).Item("po_no").ToString() & ",Invoice No. :" & tblSearch.Rows(kk).Item("invoice_no").ToString() & ",Invoice Date :" & tblSearch.Rows(kk).Item("invoice_date").ToString(), tblSearch.Rows(kk).Item("invoice_no").ToString(), msgError) Then
+                                If POModule.NewPODirectRODocument(39, shopId, newDocData, msgError) Then
+                                    If POModule.SaveDirectRODocumentDataIntoDB(newDocData, shopId, tmpinvdate, vendorid, vendorgroupid, vendorshopid, "PO No. : " & tblSearch.Rows(kk).Item("po_no").ToString() & ",Invoice No. :" & tblSearch.Rows(kk).Item("invoice_no").ToString() & ",Invoice Date :" & tblSearch.Rows(kk).Item("invoice_date").ToString(), tblSearch.Rows(kk).Item("invoice_no").ToString(), msgError) Then
 
                                         For idm As Integer = 0 To tblExecute.Rows.Count - 1
                                             ' Lines use the large unit from unitratio when one is
@@ -723,7 +723,7 @@ Public Class ImportDocument
                                                 material_unit_large_id = tblExecute.Rows(idm).Item("baseUnit")
                                             End If
 
-                                            If Not POModule.AddDocDetailForRODocument(NewPOPayload, material_id, material_qty, material_unit_large_id, material_priceperunit, 0, 0, material_vattype, msgError) Then
+                                            If Not POModule.AddDocDetailForRODocument(newDocData, material_id, material_qty, material_unit_large_id, material_priceperunit, 0, 0, material_vattype, msgError) Then
                                                 err = "Flase"
                                             End If
                                         Next
@@ -731,8 +731,8 @@ Public Class ImportDocument
                                         ' Approval runs only when every line has been added, and the
                                         ' log records the approved DocumentID. Otherwise its status
                                         ' stays NULL.
-                                        If err = "" AndAlso POModule.ApprovePODocumentData(NewPOPayload, msgError) Then
-                                            query = "UPDATE log_receivedocument SET doc_status=" & status_document_import_success & ",documentid=" & NewPOPayload.DocumentID & ",documentshopid=" & shopId & " WHERE batch_no='" & escapedBatchNumber & "' and invoice_no='" & invoiceNo & "';"
+                                        If err = "" AndAlso POModule.ApprovePODocumentData(newDocData, msgError) Then
+                                            query = "UPDATE log_receivedocument SET doc_status=" & status_document_import_success & ",documentid=" & newDocData.DocumentID & ",documentshopid=" & shopId & " WHERE batch_no='" & escapedBatchNumber & "' and invoice_no='" & invoiceNo & "';"
                                             objDB.sqlExecute(query, objCnn)
                                         End If
 

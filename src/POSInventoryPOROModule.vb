@@ -270,26 +270,26 @@ Namespace POSInventoryPOROModule
         End Function
 
         ''' <summary>
-        ''' Starts payload afresh as a document of docType for shopId.
+        ''' Starts docData afresh as a document of docType for shopId.
         ''' </summary>
-        Public Function NewPODirectRODocument(ByVal docType As Integer, ByVal shopId As Integer, ByRef payload As Document_Data, _
+        Public Function NewPODirectRODocument(ByVal docType As Integer, ByVal shopId As Integer, ByRef docData As Document_Data, _
                                               ByRef msg As String) As Boolean
-            payload = New Document_Data With {.DocumentType = docType, .DocumentShopID = shopId}
+            docData = New Document_Data With {.DocumentType = docType, .DocumentShopID = shopId}
             Return True
         End Function
 
         ''' <summary>
-        ''' Inserts payload as a working document into the shop's inventory, numbered by ImportDocument,
-        ''' then reloads payload from it.
+        ''' Inserts docData as a working document into the shop's inventory, numbered by ImportDocument,
+        ''' then reloads docData from it.
         ''' </summary>
-        Public Function SaveDirectRODocumentDataIntoDB(ByRef payload As Document_Data, ByVal shopId As Integer, ByVal documentDate As Date, _
+        Public Function SaveDirectRODocumentDataIntoDB(ByRef docData As Document_Data, ByVal shopId As Integer, ByVal documentDate As Date, _
                                                        ByVal vendorId As Integer, ByVal vendorGroupId As Integer, ByVal vendorShopId As Integer, _
                                                        ByVal note As String, ByVal invoiceRef As String, ByRef msg As String) As Boolean
             Dim newDocId As Integer
             Dim objTrans As MySqlTransaction = objCnn.BeginTransaction()
             Try
                 ImportDocument.CreateAndApproveNewDocument(objDB, objCnn, objTrans, newDocId, shopId, vendorId, vendorGroupId, vendorShopId, _
-                                                           shopId, shopId, 0, payload.DocumentType, DocumentStatusWorking, documentDate, _
+                                                           shopId, shopId, 0, docData.DocumentType, DocumentStatusWorking, documentDate, _
                                                            0, 0, 0, 0, note, invoiceRef, Utilitys.FormatDateTime(Now), staffId, "NULL", 0, AddAtHeadOffice)
                 objTrans.Commit()
             Catch ex As Exception
@@ -297,15 +297,15 @@ Namespace POSInventoryPOROModule
                 msg = ex.Message
                 Return False
             End Try
-            Return LoadDocumentDetail(newDocId, shopId, False, 0, 0, payload, msg)
+            Return LoadDocumentDetail(newDocId, shopId, False, 0, 0, docData, msg)
         End Function
 
         ''' <summary>
-        ''' Adds one line to payload's document. unitId is a UnitLargeID of the material's unit ratio, or
+        ''' Adds one line to docData's document. unitId is a UnitLargeID of the material's unit ratio, or
         ''' the material's own small unit. Type 2 prices include 7% VAT, type 1 adds 7% on top of the
         ''' net, any other type has none; the discount comes off the net.
         ''' </summary>
-        Public Function AddDocDetailForRODocument(ByRef payload As Document_Data, ByVal materialId As Integer, ByVal qty As Decimal, _
+        Public Function AddDocDetailForRODocument(ByRef docData As Document_Data, ByVal materialId As Integer, ByVal qty As Decimal, _
                                                   ByVal unitId As Integer, ByVal pricePerUnit As Decimal, ByVal discountPercent As Decimal, _
                                                   ByVal discountAmount As Decimal, ByVal vatType As Integer, ByRef msg As String) As Boolean
             Dim tbl As DataTable = objDB.List( _
@@ -337,16 +337,16 @@ Namespace POSInventoryPOROModule
                 vat = netPrice * 7 / 100
             End If
 
-            Dim detail As String = ImportDocument.StringForAddNewDocumentDetail(payload.DocumentID, payload.DocumentShopID, payload.DocDetailList.Count + 1, _
+            Dim detail As String = ImportDocument.StringForAddNewDocumentDetail(docData.DocumentID, docData.DocumentShopID, docData.DocDetailList.Count + 1, _
                                                                                 materialId, qty, discountPercent, discount, pricePerUnit, 0, pricePerUnit, _
                                                                                 vat, vatType, material("UnitSmallID"), unitId, unitName, unitSmallAmount, _
                                                                                 netPrice, 0, 0, 0, qty * unitSmallAmount, 0)
             ImportDocument.InsertGroupOfDocumentDetail(objDB, objCnn, Nothing, detail, False)
-            payload.DocDetailList.Add(New DocDetail_Data With {
+            docData.DocDetailList.Add(New DocDetail_Data With {
                 .SupplierMaterialCode = material("SupplierMaterialCode").ToString, .MaterialName = material("MaterialName").ToString,
                 .Amount = qty, .UnitName = unitName, .PricePerUnit = pricePerUnit, .MaterialDiscount = discount,
                 .MaterialVATType = vatType, .MaterialNetPrice = netPrice, .MaterialVAT = vat})
-            Summarize(payload)
+            Summarize(docData)
             Return True
         End Function
 

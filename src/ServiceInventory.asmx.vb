@@ -69,7 +69,7 @@ Public Class ServiceInventory
         Dim doc_date As Date
         Dim ret As New ResultsData
         ApproveStaffID = 0
-        Dim FileLagreName As String = ""
+        Dim FileLargeName As String = ""
         Dim txtFilename As String = ""
         Dim FileLargePath As String = ""
         Dim str_FolderNamefolder As String = ""
@@ -135,7 +135,7 @@ Public Class ServiceInventory
                                             page = str_StrMaxid.ToString
                                             page = Strings.Right(page, 7)
                                             page_po = Strings.Right(page, 4)
-                                            FileLagreName = dtShop.Rows(0).Item("stockInventorycode") & Date.Now.ToString("ddMMyy", InvC) & "-" & page_po.ToString & ".reg"
+                                            FileLargeName = dtShop.Rows(0).Item("stockInventorycode") & Date.Now.ToString("ddMMyy", InvC) & "-" & page_po.ToString & ".reg"
                                             txtFilename = dtShop.Rows(0).Item("stockInventorycode") & Date.Now.ToString("ddMMyy", InvC) & "-" & page_po.ToString & ".dtl"
                                             FileLargePath = Server.MapPath("~/App_Data//" & str_FolderNamefolder)
                                             If Not IO.Directory.Exists(FileLargePath) Then
@@ -173,7 +173,7 @@ Public Class ServiceInventory
                                             SHIPMENTREFERENCE = docData.DueDate.ToString("yyyyMMdd", InvC) & "/" & Strings.Left(VEND_REPRESENTATIVE, 15)
                                             TRANSPORTATIONCHARGES = docData.InsertDate.ToString("yyyyMMdd", InvC)
                                             sb.Append("""" & str_CtrlA & """,""" & txt_strZPO & """," & DELIVERYLOCATIONSHORTNAME.ToString() & "," & DELVDESC.ToString() & ",," & REFERENCE.ToString() & ",,," & """" & SHIPMENTREFERENCE & """" & ",,,,," & TRANSPORTATIONCHARGES.ToString() & ",""" & VendorID & """,,,,,")
-                                            Using sw As New System.IO.StreamWriter(FileLargePath & "\" & FileLagreName)
+                                            Using sw As New System.IO.StreamWriter(FileLargePath & "\" & FileLargeName)
                                                 sw.Write(sb.ToString)
                                             End Using
 
@@ -187,7 +187,7 @@ Public Class ServiceInventory
                                             Using sw2 As New System.IO.StreamWriter(FileLargePath & "\" & txtFilename)
                                                 sw2.Write(sb.ToString)
                                             End Using
-                                            sqlNewDocLog = ("INSERT INTO purchasedocument_log(supplier_id,document_number,documentid,shopid,file_location,file_folder,file_head,file_details,file_maxid,log_status,log_date,log_updatedate)VALUES(" & docData.VendorID.ToString & ",'" & MySqlHelper.EscapeString(docData.DocumentNumber.ToString) & "'," & docData.DocumentID & "," & docData.DocumentShopID & ",'" & MySqlHelper.EscapeString(FileLargePath.ToString) & "','" & MySqlHelper.EscapeString(str_FolderNamefolder) & "','" & MySqlHelper.EscapeString(FileLagreName.ToString) & "','" & MySqlHelper.EscapeString(txtFilename.ToString) & "'," & int_Maxid & ",0," & Utilitys.FormatDate(Now) & "," & Utilitys.FormatDateTime(Now) & ");")
+                                            sqlNewDocLog = ("INSERT INTO purchasedocument_log(supplier_id,document_number,documentid,shopid,file_location,file_folder,file_head,file_details,file_maxid,log_status,log_date,log_updatedate)VALUES(" & docData.VendorID.ToString & ",'" & MySqlHelper.EscapeString(docData.DocumentNumber.ToString) & "'," & docData.DocumentID & "," & docData.DocumentShopID & ",'" & MySqlHelper.EscapeString(FileLargePath.ToString) & "','" & MySqlHelper.EscapeString(str_FolderNamefolder) & "','" & MySqlHelper.EscapeString(FileLargeName.ToString) & "','" & MySqlHelper.EscapeString(txtFilename.ToString) & "'," & int_Maxid & ",0," & Utilitys.FormatDate(Now) & "," & Utilitys.FormatDateTime(Now) & ");")
                                             objDB.sqlExecute(sqlNewDocLog, objCnn)
                                         Case 59, 100276
                                             If Not IsDBNull(dt_maxid.Rows(0).Item("maxid")) Then
@@ -206,7 +206,7 @@ Public Class ServiceInventory
                                             strAry = invoice.Split("/")
                                             pageraw = Strings.Right(strAry(1), 4).PadRight(4, Char.MinValue)
                                             urecode = dtShop.Rows(0).Item("productlevelcode") & "PO" & pageraw
-                                            FileLagreName = docData.DocumentNumber.Replace("/", "") & ".txt"
+                                            FileLargeName = docData.DocumentNumber.Replace("/", "") & ".txt"
                                             txtFilename = docData.DocumentNumber.Replace("/", "") & ".txt"
                                             FileLargePath = Server.MapPath("~/App_Data//" & str_FolderNamefolder)
                                             If Not IO.Directory.Exists(FileLargePath) Then
@@ -215,11 +215,11 @@ Public Class ServiceInventory
                                             Dim str_textFormat As String = ""
                                             str_textFormat = genTextFormatForSysaria(docData, dtShop.Rows(0).Item("productlevelcode"), dtShop.Rows(0).Item("productlevelname"), dtVendor)
 
-                                            Using fs As New System.IO.FileStream(FileLargePath & "\" & FileLagreName, System.IO.FileMode.CreateNew, System.IO.FileAccess.Write, System.IO.FileShare.None),
+                                            Using fs As New System.IO.FileStream(FileLargePath & "\" & FileLargeName, System.IO.FileMode.CreateNew, System.IO.FileAccess.Write, System.IO.FileShare.None),
                                                   sw As New System.IO.StreamWriter(fs, System.Text.Encoding.GetEncoding(874))
                                                 sw.Write(str_textFormat)
                                             End Using
-                                            sqlNewDocLog = ("INSERT INTO purchasedocument_log(supplier_id,document_number,documentid,shopid,file_location,file_folder,file_head,file_details,file_maxid,log_status,log_date,log_updatedate)VALUES(" & docData.VendorID.ToString & ",'" & MySqlHelper.EscapeString(docData.DocumentNumber.ToString) & "'," & docData.DocumentID & "," & docData.DocumentShopID & ",'" & MySqlHelper.EscapeString(FileLargePath.ToString) & "','" & MySqlHelper.EscapeString(str_FolderNamefolder) & "','" & MySqlHelper.EscapeString(FileLagreName.ToString) & "','" & MySqlHelper.EscapeString(txtFilename.ToString) & "'," & int_Maxid & ",0," & Utilitys.FormatDate(Now) & "," & Utilitys.FormatDateTime(Now) & ");")
+                                            sqlNewDocLog = ("INSERT INTO purchasedocument_log(supplier_id,document_number,documentid,shopid,file_location,file_folder,file_head,file_details,file_maxid,log_status,log_date,log_updatedate)VALUES(" & docData.VendorID.ToString & ",'" & MySqlHelper.EscapeString(docData.DocumentNumber.ToString) & "'," & docData.DocumentID & "," & docData.DocumentShopID & ",'" & MySqlHelper.EscapeString(FileLargePath.ToString) & "','" & MySqlHelper.EscapeString(str_FolderNamefolder) & "','" & MySqlHelper.EscapeString(FileLargeName.ToString) & "','" & MySqlHelper.EscapeString(txtFilename.ToString) & "'," & int_Maxid & ",0," & Utilitys.FormatDate(Now) & "," & Utilitys.FormatDateTime(Now) & ");")
                                             objDB.sqlExecute(sqlNewDocLog, objCnn)
                                         Case Else
                                             If Not IsDBNull(dt_maxid.Rows(0).Item("maxid")) Then
@@ -231,7 +231,7 @@ Public Class ServiceInventory
                                             page = str_StrMaxid.ToString
                                             page = Strings.Right(page, 7)
                                             page_po = Strings.Right(page, 4)
-                                            FileLagreName = docData.DocumentNumber.Replace("/", "-") & ".txt"
+                                            FileLargeName = docData.DocumentNumber.Replace("/", "-") & ".txt"
                                             txtFilename = docData.DocumentNumber.Replace("/", "-") & ".txt"
                                             FileLargePath = Server.MapPath("~/App_Data//" & str_FolderNamefolder)
                                             If Not IO.Directory.Exists(FileLargePath) Then
@@ -240,16 +240,16 @@ Public Class ServiceInventory
                                             Dim str_textFormatOther As String = ""
                                             str_textFormatOther = genTextFormatForSysariaOther(docData, dtShop.Rows(0).Item("productlevelcode"), dtShop.Rows(0).Item("productlevelname"))
 
-                                            Using sw As New System.IO.StreamWriter(FileLargePath & "\" & FileLagreName)
+                                            Using sw As New System.IO.StreamWriter(FileLargePath & "\" & FileLargeName)
                                                 sw.Write(str_textFormatOther)
                                             End Using
-                                            sqlNewDocLog = ("INSERT INTO purchasedocument_log(supplier_id,document_number,documentid,shopid,file_location,file_folder,file_head,file_details,file_maxid,log_status,log_date,log_updatedate)VALUES(" & docData.VendorID.ToString & ",'" & MySqlHelper.EscapeString(docData.DocumentNumber.ToString) & "'," & docData.DocumentID & "," & docData.DocumentShopID & ",'" & MySqlHelper.EscapeString(FileLargePath.ToString) & "','" & MySqlHelper.EscapeString(str_FolderNamefolder) & "','" & MySqlHelper.EscapeString(FileLagreName.ToString) & "','" & MySqlHelper.EscapeString(txtFilename.ToString) & "'," & int_Maxid & ",0," & Utilitys.FormatDate(Now) & "," & Utilitys.FormatDateTime(Now) & ");")
+                                            sqlNewDocLog = ("INSERT INTO purchasedocument_log(supplier_id,document_number,documentid,shopid,file_location,file_folder,file_head,file_details,file_maxid,log_status,log_date,log_updatedate)VALUES(" & docData.VendorID.ToString & ",'" & MySqlHelper.EscapeString(docData.DocumentNumber.ToString) & "'," & docData.DocumentID & "," & docData.DocumentShopID & ",'" & MySqlHelper.EscapeString(FileLargePath.ToString) & "','" & MySqlHelper.EscapeString(str_FolderNamefolder) & "','" & MySqlHelper.EscapeString(FileLargeName.ToString) & "','" & MySqlHelper.EscapeString(txtFilename.ToString) & "'," & int_Maxid & ",0," & Utilitys.FormatDate(Now) & "," & Utilitys.FormatDateTime(Now) & ");")
                                             objDB.sqlExecute(sqlNewDocLog, objCnn)
                                     End Select
 
 
                                 Catch ex As Exception
-                                    sqlNewDocLog = ("INSERT INTO purchasedocument_log(supplier_id,document_number,documentid,shopid,file_location,file_folder,file_head,file_details,file_maxid,log_status,log_date,log_updatedate,log_error)VALUES(" & docData.VendorID.ToString & ",'" & MySqlHelper.EscapeString(docData.DocumentNumber.ToString) & "'," & docData.DocumentID & "," & docData.DocumentShopID & ",'" & MySqlHelper.EscapeString(FileLargePath.ToString) & "','" & MySqlHelper.EscapeString(str_FolderNamefolder) & "','" & MySqlHelper.EscapeString(FileLagreName.ToString) & "','" & MySqlHelper.EscapeString(txtFilename.ToString) & "',0,99," & Utilitys.FormatDate(Now) & "," & Utilitys.FormatDateTime(Now) & ",'" & MySqlHelper.EscapeString(ex.ToString) & "');")
+                                    sqlNewDocLog = ("INSERT INTO purchasedocument_log(supplier_id,document_number,documentid,shopid,file_location,file_folder,file_head,file_details,file_maxid,log_status,log_date,log_updatedate,log_error)VALUES(" & docData.VendorID.ToString & ",'" & MySqlHelper.EscapeString(docData.DocumentNumber.ToString) & "'," & docData.DocumentID & "," & docData.DocumentShopID & ",'" & MySqlHelper.EscapeString(FileLargePath.ToString) & "','" & MySqlHelper.EscapeString(str_FolderNamefolder) & "','" & MySqlHelper.EscapeString(FileLargeName.ToString) & "','" & MySqlHelper.EscapeString(txtFilename.ToString) & "',0,99," & Utilitys.FormatDate(Now) & "," & Utilitys.FormatDateTime(Now) & ",'" & MySqlHelper.EscapeString(ex.ToString) & "');")
                                     objDB.sqlExecute(sqlNewDocLog, objCnn)
                                 End Try
                             End If

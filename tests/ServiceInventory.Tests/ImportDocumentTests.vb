@@ -81,14 +81,14 @@ Public Class ImportDocumentTests
         NewMaterial(2201, "M2201")
         Using cnn As MySqlConnection = Db.EstablishConnection()
             Dim poModule As New PORO(Db, cnn, 1, 22, 2)
-            Dim payload As Document_Data = Nothing
+            Dim docData As Document_Data = Nothing
             Dim msg As String = ""
-            Assert.True(poModule.NewPODirectRODocument(PORO.DocumentTypeDirectReceiveOrder, 22, payload, msg))
-            Assert.True(poModule.SaveDirectRODocumentDataIntoDB(payload, 22, Today, 0, 0, 0, "note", "INV-22", msg), msg)
-            Assert.True(poModule.AddDocDetailForRODocument(payload, 2201, 3, SmallUnit, 10, 10, 1, 1, msg), msg)
-            Assert.True(poModule.ApprovePODocumentData(payload, msg), msg)
-            Assert.Equal({26D, 1.82D, 27.82D}, {payload.DocSummary.NetPrice, payload.DocSummary.TotalVAT, payload.DocSummary.GrandTotal})
-            Assert.Equal(2, CInt(Sql("SELECT DocumentStatus FROM Document WHERE DocumentID = @p0 AND ShopID = 22", payload.DocumentID).Rows(0)(0)))
+            Assert.True(poModule.NewPODirectRODocument(PORO.DocumentTypeDirectReceiveOrder, 22, docData, msg))
+            Assert.True(poModule.SaveDirectRODocumentDataIntoDB(docData, 22, Today, 0, 0, 0, "note", "INV-22", msg), msg)
+            Assert.True(poModule.AddDocDetailForRODocument(docData, 2201, 3, SmallUnit, 10, 10, 1, 1, msg), msg)
+            Assert.True(poModule.ApprovePODocumentData(docData, msg), msg)
+            Assert.Equal({26D, 1.82D, 27.82D}, {docData.DocSummary.NetPrice, docData.DocSummary.TotalVAT, docData.DocSummary.GrandTotal})
+            Assert.Equal(2, CInt(Sql("SELECT DocumentStatus FROM Document WHERE DocumentID = @p0 AND ShopID = 22", docData.DocumentID).Rows(0)(0)))
         End Using
         Assert.Equal(3D, Stock(2201, 22))
     End Sub

@@ -701,7 +701,7 @@ Public Class ImportDocument
 
                                 ' The document header is created and saved first; lines are added
                                 ' only after the save returns True.
-                                If POModule.NewPODirectRODocument(39, shopId, newDocData, msgError) Then
+                                If POModule.NewPODirectRODocument(POSInventoryPOROModule.POSInventoryPOROModule.DocumentTypeDirectReceiveOrder, shopId, newDocData, msgError) Then
                                     If POModule.SaveDirectRODocumentDataIntoDB(newDocData, shopId, tmpinvdate, vendorid, vendorgroupid, vendorshopid, "PO No. : " & tblSearch.Rows(kk).Item("po_no").ToString() & ",Invoice No. :" & tblSearch.Rows(kk).Item("invoice_no").ToString() & ",Invoice Date :" & tblSearch.Rows(kk).Item("invoice_date").ToString(), tblSearch.Rows(kk).Item("invoice_no").ToString(), msgError) Then
 
                                         For idm As Integer = 0 To tblExecute.Rows.Count - 1

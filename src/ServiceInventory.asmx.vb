@@ -98,7 +98,7 @@ Public Class ServiceInventory
                             ret.ResultText = "อนุมัติเอกสารเรียบร้อยแล้ว"
                             Dim sqlNewDocLog As String = ""
                             Dim dtVendor As New DataTable
-                            If docData.DocumentType = 1 Then
+                            If docData.DocumentType = POSInventoryPOROModule.POSInventoryPOROModule.DocumentTypePurchaseOrder Then
                                 dtVendor = objDB.List("SELECT * FROM vendors WHERE vendorid=" & docData.VendorID, objCnn)
 
                                 If Not IsDBNull(dtVendor.Rows(0).Item("vendorcode")) Then
@@ -510,7 +510,7 @@ Public Class ServiceInventory
                                 ret.ResultText = "อนุมัติเอกสารเรียบร้อยแล้ว"
                             End If
                         Else
-                            If (docData.DocumentType = 102 Or AllowTranferWhenNoMaterialInStock = 2) Then
+                            If (docData.DocumentType = POSInventoryPOROModule.POSInventoryPOROModule.DocumentTypeTransferWithoutStock Or AllowTranferWhenNoMaterialInStock = 2) Then
                                 If (Not ApproveTransferDocument(docData, ApproveStaffID, sStatus)) Then
                                     ret.Status = False
                                     ret.ResultText = sStatus.ToString.Replace("'", "")
@@ -585,7 +585,7 @@ Public Class ServiceInventory
                                 ret.ResultText = "อนุมัติเอกสารเรียบร้อยแล้ว"
                             End If
                         Else
-                            If (docData.DocumentType = 102 Or AllowTranferWhenNoMaterialInStock = 2) Then
+                            If (docData.DocumentType = POSInventoryPOROModule.POSInventoryPOROModule.DocumentTypeTransferWithoutStock Or AllowTranferWhenNoMaterialInStock = 2) Then
                                 If (Not ApproveTransferDocument(docData, ApproveStaffID, sStatus)) Then
                                     ret.Status = False
                                     ret.ResultText = sStatus.ToString.Replace("'", "")
